@@ -32,7 +32,7 @@ Module Program
                     Case "status" : Console.WriteLine("{0}, duration {1}, url {2}, error {3}", Player.Status, Player.Duration, Player.PlayingUrl, Player.GetError())
                     Case "formats" : Console.WriteLine(Player.IsSupportedFormat(arg))
                     Case "version" : Console.WriteLine(Player.GetWMPVersion())
-                    Case "" 
+                    Case ""
                     Case Else : Console.WriteLine("commands: play URL, urls URL URL ..., pause, resume, seek SECONDS, stop, volume N, mute on|off, status, formats FILE, version, quit")
                 End Select
             Catch ex As Exception
