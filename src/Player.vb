@@ -114,8 +114,8 @@ Public Class Player
         End Get
         Set(ByVal value As Integer)
             m_volume = value
-            ' Setting a volume always unmutes first. For ZPlay, unmuting restores the master
-            ' volume to m_volume.
+            ' Setting a volume always unmutes first. For ZPlay, unmuting sets the master volume
+            ' back to 100.
             If Mute Then
                 Mute = False
             End If
@@ -154,11 +154,11 @@ Public Class Player
                     Case enumPlayerType.PLAYER_ZPLAY
                         Dim vol As Single = 0
                         If Not m_mute Then
-                            vol = m_volume
+                            vol = 100
                         End If
 
                         ' The ZPlay mute sets the master volume to 0, and unmuting sets it back to
-                        ' the stored volume.
+                        ' 100, as the player volume already holds the stored volume.
                         m_playerZPlay.SetMasterVolume(CInt(vol), CInt(vol))
 
                         Exit Select
@@ -315,6 +315,7 @@ Public Class Player
                 m_playingUrl = fileName
 
                 ' 设置文件
+                m_playerWMP.Ctlcontrols.stop()
                 m_playerType = enumPlayerType.PLAYER_ZPLAY
                 m_playerZPlay.OpenFile(fileName, libZPlay.TStreamFormat.sfAutodetect)
 
@@ -357,6 +358,7 @@ Public Class Player
             m_stoppedByUser = False
             ' 设置url
             m_playerState = enumPlayerState.STATE_CONNECTION
+            m_playerZPlay.StopPlayback()
             m_playerType = enumPlayerType.PLAYER_WMP
             m_playerWMP.URL = url
             m_timer.Start()
@@ -425,6 +427,10 @@ Public Class Player
     ''' 停止播放
     ''' </summary>
     Public Shared Sub [Stop]()
+        ' This stops the WMP handler from moving on to the next URL, also when WMP raises its stop
+        ' event inside the stop call. PlayWithWMP clears it again.
+        m_stoppedByUser = True
+
         Try
             m_playingUrl = String.Empty
 
@@ -446,9 +452,6 @@ Public Class Player
 
         Catch
         End Try
-
-        ' This stops the WMP handler from moving on to the next URL. PlayWithWMP clears it again.
-        m_stoppedByUser = True
     End Sub
 
     ''' <summary>
@@ -479,7 +482,7 @@ Public Class Player
                 End Select
 
                 ' 更新播放位置
-                UpdatePlayState(enumPlayerState.STATE_PLAYING)
+                UpdatePlayState(m_playerState)
             End If
         Catch ex As Exception
             m_lastErrorCode = enumPlayerErrorCode.ERR_EXCEPTION

@@ -4,7 +4,7 @@
 Public Class ZPlayTests
 
     ''' <summary>
-    ''' Seek, then pause for a while, resume and stop; the same on both engines.
+    ''' Seek, then pause for a while, resume, seek while paused and stop; the same on both engines.
     ''' </summary>
     Friend Shared Sub CheckControls(ByVal file As String)
         Using r As New Recorder()
@@ -22,6 +22,13 @@ Public Class ZPlayTests
             Player.Resume()
             r.WaitUntil(Function() r.Positions.Count > count, "a position after resuming")
             Assert.Equal(3.0, r.LastPosition())
+
+            Player.Pause()
+            r.WaitFor(enumPlayerState.STATE_PAUSED)
+            Player.Seek(1)
+            Assert.Equal(enumPlayerState.STATE_PAUSED, Player.Status)
+            Player.Resume()
+            r.WaitUntil(Function() r.LastPosition() = 2, "playing on from a seek while paused")
 
             Player.Stop()
             r.WaitFor(enumPlayerState.STATE_STOPPED)
@@ -62,7 +69,7 @@ Public Class ZPlayTests
             Assert.Equal({0, 0}, PrivateField(zplay, "m_masterVolume"))
             Player.Volume = 40
             Assert.False(Player.Mute)
-            Assert.Equal({40, 40}, PrivateField(zplay, "m_masterVolume"))
+            Assert.Equal({100, 100}, PrivateField(zplay, "m_masterVolume"))
             Assert.Equal({40, 40}, PrivateField(zplay, "m_playerVolume"))
 
             ' Switching to WMP takes the mute along.
@@ -75,6 +82,20 @@ Public Class ZPlayTests
             Assert.Equal(60, wmp.settings.volume)
         End Using
         Player.Volume = 100
+    End Sub
+
+    <Fact>
+    Public Sub PlayStopsTheOtherEngine()
+        Using r As New Recorder()
+            Player.Play(MakeMp3(3))
+            Player.Play(MakeWav(1))
+            Assert.False(PrivateField(PlayerField("m_playerZPlay"), "m_playing"))
+            r.WaitUntil(Function() r.States.Count = 3, "the wav playing")
+
+            Player.Play(MakeMp3(3))
+            Thread.Sleep(1500)
+            Assert.Equal(enumPlayerState.STATE_PLAYING, Player.Status)
+        End Using
     End Sub
 
     <Fact>
