@@ -315,8 +315,8 @@ Public Class Player
                 m_playingUrl = fileName
 
                 ' 设置文件
-                m_playerWMP.Ctlcontrols.stop()
                 m_playerType = enumPlayerType.PLAYER_ZPLAY
+                m_playerWMP.Ctlcontrols.stop()
                 m_playerZPlay.OpenFile(fileName, libZPlay.TStreamFormat.sfAutodetect)
 
                 Dim info As New libZPlay.TStreamInfo()
@@ -499,6 +499,10 @@ Public Class Player
     ''' Windows Media Player播放状态改变事件
     ''' </summary>
     Private Shared Sub onMediaPlayer_PlayStateChange(ByVal sender As Object, ByVal e As AxWMPLib._WMPOCXEvents_PlayStateChangeEvent)
+        ' While ZPlay plays, WMP events are stale, such as the stop that PlayWithZPlay asks for.
+        If m_playerType <> enumPlayerType.PLAYER_WMP Then
+            Return
+        End If
 
         Try
             Select Case e.newState

@@ -1,7 +1,7 @@
 ' Stand-in for AxWMPLib, the Windows Media Player ActiveX control: a host program that cannot run here.
 ' It plays no sound. It opens the media (a local file, or an http(s) download whose progress is the
-' buffering progress), reads its length with TagLibSharp and plays on a clock. Opening runs on its own
-' background thread; play, pause and stop raise their state change inside the call, as the control does.
+' buffering progress), reads its length with TagLibSharp and plays on a clock. Its state changes are
+' raised in order from its own background thread, never inside the call that caused them.
 ' Only the members that WMPForm and Player use are here.
 Namespace AxWMPLib
 
@@ -140,12 +140,13 @@ Namespace AxWMPLib
         End Property
 
         ''' <summary>
-        ''' Raises the new state at once and ends any opening that is still running.
+        ''' Takes the new state now and leaves its event to the worker thread.
         ''' </summary>
         Friend Sub Report(ByVal state As Integer)
             SyncLock m_jobs
                 m_opening += 1
-                Raise(state, m_opening)
+                PlayState = state
+                m_jobs.Enqueue(Sub() RaiseEvent PlayStateChange(Me, New _WMPOCXEvents_PlayStateChangeEvent(state)))
             End SyncLock
         End Sub
 
@@ -212,12 +213,10 @@ Namespace AxWMPLib
         ''' Raises a state of the opening at once, unless a newer URL or state change has come since.
         ''' </summary>
         Private Sub Raise(ByVal state As Integer, ByVal opening As Integer)
-            SyncLock m_jobs
-                If opening = m_opening Then
-                    PlayState = state
-                    RaiseEvent PlayStateChange(Me, New _WMPOCXEvents_PlayStateChangeEvent(state))
-                End If
-            End SyncLock
+            If opening = m_opening Then
+                PlayState = state
+                RaiseEvent PlayStateChange(Me, New _WMPOCXEvents_PlayStateChangeEvent(state))
+            End If
         End Sub
 
         Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit

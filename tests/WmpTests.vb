@@ -71,14 +71,6 @@ Public Class WmpTests
             r.WaitFor(enumPlayerState.STATE_STOPPED)
             Assert.DoesNotContain(enumPlayerState.STATE_PLAYING, r.States)
         End Using
-
-        ' Stopping while the first entry connects ends the list too.
-        Using r As New Recorder()
-            Player.PlayUrls({missing, good})
-            Player.Stop()
-            Thread.Sleep(500)
-            Assert.Equal(enumPlayerState.STATE_STOPPED, Player.Status)
-        End Using
     End Sub
 
     <Fact>

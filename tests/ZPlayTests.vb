@@ -88,12 +88,13 @@ Public Class ZPlayTests
     Public Sub PlayStopsTheOtherEngine()
         Using r As New Recorder()
             Player.Play(MakeMp3(3))
-            Player.Play(MakeWav(1))
+            Player.Play(MakeWav(2))
             Assert.False(PrivateField(PlayerField("m_playerZPlay"), "m_playing"))
             r.WaitUntil(Function() r.States.Count = 3, "the wav playing")
 
             Player.Play(MakeMp3(3))
-            Thread.Sleep(1500)
+            Thread.Sleep(300)
+            Assert.Equal(0.0, PlayerField("m_playerWMP").Ctlcontrols.currentPosition)
             Assert.Equal(enumPlayerState.STATE_PLAYING, Player.Status)
         End Using
     End Sub
