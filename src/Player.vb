@@ -317,6 +317,9 @@ Public Class Player
                 ' 设置文件
                 m_playerType = enumPlayerType.PLAYER_ZPLAY
                 m_playerWMP.Ctlcontrols.stop()
+                ' This re-applies the stored volume and mute to ZPlay after switching engines.
+                m_playerZPlay.SetPlayerVolume(m_volume, m_volume)
+                Mute = Mute
                 m_playerZPlay.OpenFile(fileName, libZPlay.TStreamFormat.sfAutodetect)
 
                 Dim info As New libZPlay.TStreamInfo()

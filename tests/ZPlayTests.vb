@@ -80,6 +80,11 @@ Public Class ZPlayTests
             Player.Volume = 60
             Assert.False(wmp.settings.mute)
             Assert.Equal(60, wmp.settings.volume)
+
+            ' Switching back to ZPlay takes them along too.
+            Player.Play(MakeMp3(2))
+            Assert.Equal({100, 100}, PrivateField(zplay, "m_masterVolume"))
+            Assert.Equal({60, 60}, PrivateField(zplay, "m_playerVolume"))
         End Using
         Player.Volume = 100
     End Sub
