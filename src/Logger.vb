@@ -6,7 +6,7 @@ Public Class Logger
             If m_log Is Nothing Then
                 ' Created on first use and reused afterwards; Check runs only on that first
                 ' creation.
-                m_log = New Log(Config.LogFile, "20150710")
+                m_log = New Log(Config.LogFile, Config.Version)
                 m_log.Check()
             End If
             Return m_log
