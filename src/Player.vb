@@ -152,14 +152,14 @@ Public Class Player
             Try
                 Select Case m_playerType
                     Case enumPlayerType.PLAYER_ZPLAY
-                        Dim vol As Single = 0
+                        Dim vol As Integer = 0
                         If Not m_mute Then
                             vol = 100
                         End If
 
                         ' The ZPlay mute sets the master volume to 0, and unmuting sets it back to
                         ' 100, as the player volume already holds the stored volume.
-                        m_playerZPlay.SetMasterVolume(CInt(vol), CInt(vol))
+                        m_playerZPlay.SetMasterVolume(vol, vol)
 
                         Exit Select
 
@@ -209,7 +209,7 @@ Public Class Player
         m_timer.Interval = 100
         ' System.Timers.Timer raises Elapsed on a thread-pool thread, so position, buffering and
         ' end-of-file state events reach handlers off the UI thread.
-        AddHandler m_timer.Elapsed, New ElapsedEventHandler(AddressOf UpdatePlayPosition)
+        AddHandler m_timer.Elapsed, AddressOf UpdatePlayPosition
         m_timer.Start()
 
         ' 初始化播放控件
@@ -332,7 +332,7 @@ Public Class Player
                     UpdatePlayState(enumPlayerState.STATE_PLAYING)
                 Else
                     m_lastErrorCode = enumPlayerErrorCode.ERR_INVALID_FORMAT
-                    m_lastErrorDesc = "Invalid format" & vbCr & vbLf & m_playerZPlay.GetError()
+                    m_lastErrorDesc = "Invalid format" & vbCrLf & m_playerZPlay.GetError()
                     UpdatePlayState(enumPlayerState.STATE_ERROR)
                 End If
             Else
@@ -471,15 +471,12 @@ Public Class Player
                         Exit Select
 
                     Case enumPlayerType.PLAYER_ZPLAY
-                        Dim seekmethod As libZPlay.TSeekMethod
-                        seekmethod = libZPlay.TSeekMethod.smFromBeginning
-
                         Dim pos As New libZPlay.TStreamTime()
                         ' A negative second makes CUInt overflow. The exception is logged and the
                         ' state is left unchanged.
                         pos.sec = CUInt(toSecond)
 
-                        m_playerZPlay.Seek(libZPlay.TTimeFormat.tfSecond, pos, seekmethod)
+                        m_playerZPlay.Seek(libZPlay.TTimeFormat.tfSecond, pos, libZPlay.TSeekMethod.smFromBeginning)
 
                         Exit Select
                 End Select
@@ -524,8 +521,7 @@ Public Class Player
                 Case 3
                     ' 正在播放
                     If Not m_playSuccess Then
-                        Dim Message As String = String.Format("Playing: {0} # {1}", m_playerWMP.URL, m_playerWMP.currentMedia.duration)
-                        Logger.Log.i(Message)
+                        Logger.Log.i(String.Format("Playing: {0} # {1}", m_playerWMP.URL, m_playerWMP.currentMedia.duration))
                     End If
 
                     m_playSuccess = True
@@ -564,8 +560,7 @@ Public Class Player
                     Exit Select
             End Select
 
-            Dim cnt As Integer = m_playerWMP.Error.errorCount
-            If cnt > 0 Then
+            If m_playerWMP.Error.errorCount > 0 Then
                 ' Only the first entry of the WMP error queue is logged.
                 Logger.Log.e(String.Format("{0}: {1}", m_playerWMP.Error(0).errorCode, m_playerWMP.Error(0).errorDescription))
             End If
