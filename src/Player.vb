@@ -126,11 +126,9 @@ Public Class Player
                         ' Volume goes to the player volume while Mute drives the master volume, so
                         ' the two never overwrite each other. The value is not range-checked.
                         m_playerZPlay.SetPlayerVolume(m_volume, m_volume)
-                        Exit Select
 
                     Case enumPlayerType.PLAYER_WMP
                         m_playerWMP.settings.volume = m_volume
-                        Exit Select
                 End Select
             Catch ex As Exception
                 Logger.Log.e(ex)
@@ -161,11 +159,8 @@ Public Class Player
                         ' 100, as the player volume already holds the stored volume.
                         m_playerZPlay.SetMasterVolume(vol, vol)
 
-                        Exit Select
-
                     Case enumPlayerType.PLAYER_WMP
                         m_playerWMP.settings.mute = value
-                        Exit Select
                 End Select
             Catch ex As Exception
                 Logger.Log.e(ex)
@@ -285,10 +280,8 @@ Public Class Player
                             ' .wma: 使用libZPlay播放会时长信息不正确
                             ' .wav: libZplay暂不支持播放wav格式
                             PlayWithWMP(url)
-                            Exit Select
                         Case Else
                             PlayWithZPlay(url)
-                            Exit Select
                     End Select
                 Else
                     PlayWithWMP(url)
@@ -390,14 +383,12 @@ Public Class Player
             Select Case m_playerType
                 Case enumPlayerType.PLAYER_WMP
                     m_playerWMP.Ctlcontrols.pause()
-                    Exit Select
 
                 Case enumPlayerType.PLAYER_ZPLAY
                     m_playerZPlay.PausePlayback()
                     ' Only ZPlay updates the state here. WMP reports it later through
                     ' PlayStateChange.
                     UpdatePlayState(enumPlayerState.STATE_PAUSED)
-                    Exit Select
             End Select
         Catch
         End Try
@@ -413,12 +404,10 @@ Public Class Player
                 Select Case m_playerType
                     Case enumPlayerType.PLAYER_WMP
                         m_playerWMP.Ctlcontrols.play()
-                        Exit Select
 
                     Case enumPlayerType.PLAYER_ZPLAY
                         m_playerZPlay.ResumePlayback()
                         UpdatePlayState(enumPlayerState.STATE_PLAYING)
-                        Exit Select
                 End Select
             End If
 
@@ -441,14 +430,12 @@ Public Class Player
                 Select Case m_playerType
                     Case enumPlayerType.PLAYER_WMP
                         m_playerWMP.Ctlcontrols.stop()
-                        Exit Select
 
                     Case enumPlayerType.PLAYER_ZPLAY
                         m_playerZPlay.StopPlayback()
                         ' The ZPlay file is closed, so Resume and Seek need a new Play afterwards.
                         m_playerZPlay.Close()
                         UpdatePlayState(enumPlayerState.STATE_STOPPED)
-                        Exit Select
                 End Select
 
             End If
@@ -468,7 +455,6 @@ Public Class Player
                 Select Case m_playerType
                     Case enumPlayerType.PLAYER_WMP
                         m_playerWMP.Ctlcontrols.currentPosition = toSecond
-                        Exit Select
 
                     Case enumPlayerType.PLAYER_ZPLAY
                         Dim pos As New libZPlay.TStreamTime()
@@ -478,7 +464,6 @@ Public Class Player
 
                         m_playerZPlay.Seek(libZPlay.TTimeFormat.tfSecond, pos, libZPlay.TSeekMethod.smFromBeginning)
 
-                        Exit Select
                 End Select
 
                 ' 更新播放位置
@@ -510,13 +495,9 @@ Public Class Player
                     ' 正在连接到音频文件
                     m_playerState = enumPlayerState.STATE_CONNECTION
 
-                    Exit Select
-
                 Case 6
                     ' 正在缓冲
                     m_playerState = enumPlayerState.STATE_BUFFERING
-
-                    Exit Select
 
                 Case 3
                     ' 正在播放
@@ -529,12 +510,9 @@ Public Class Player
                     ' 设置文件总长度
                     m_duration = m_playerWMP.currentMedia.duration
 
-                    Exit Select
-
                 Case 2
                     ' 暂停
                     m_playerState = enumPlayerState.STATE_PAUSED
-                    Exit Select
 
                 Case 1, 10
                     ' 停止
@@ -553,11 +531,9 @@ Public Class Player
                     End If
 
                     m_playerState = enumPlayerState.STATE_STOPPED
-                    Exit Select
 
                 Case Else
                     ' do nothing
-                    Exit Select
             End Select
 
             If m_playerWMP.Error.errorCount > 0 Then
@@ -631,14 +607,12 @@ Public Class Player
                         Dim pos As New libZPlay.TStreamTime()
                         m_playerZPlay.GetPosition(pos)
                         current = CInt(pos.sec)
-                        Exit Select
 
                     Case enumPlayerType.PLAYER_WMP
                         ' 更新总时长
                         m_duration = Math.Round(m_playerWMP.currentMedia.duration, 2)
                         ' 设置当前播放位置
                         current = CInt(m_playerWMP.Ctlcontrols.currentPosition)
-                        Exit Select
                 End Select
 
                 RaiseEvent onPlayPositionChanged(current, m_duration)
