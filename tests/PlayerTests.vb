@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs that do not play: formats, the WMP version and the log. Player is shared state, so every test
+''' Tests that do not play: formats, the WMP version and the log. Player is shared state, so every test
 ''' runs alone (-parallel none).
 ''' </summary>
 Public Class PlayerTests
