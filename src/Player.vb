@@ -463,7 +463,6 @@ Public Class Player
                         pos.sec = CUInt(toSecond)
 
                         m_playerZPlay.Seek(libZPlay.TTimeFormat.tfSecond, pos, libZPlay.TSeekMethod.smFromBeginning)
-
                 End Select
 
                 ' 更新播放位置
